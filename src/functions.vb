@@ -23,7 +23,7 @@ Public Module functions
         Return ret
     End Function
 
-    Public Function getDatasetString(ByVal datasetString As String) As Data.DataSet
+    Public Function getDatasetString(ByVal datasetString As String) As System.Data.DataSet
         Dim retDataset As New DataSet
         Dim ms As New System.IO.MemoryStream
         Dim bytes() As Byte = System.Text.Encoding.GetEncoding("UTF-8").GetBytes(datasetString)

@@ -567,7 +567,7 @@ Public Class client
             ' Reading this property has a side effect: it re-applies the stored connection string
             ' to the connection every time. ADO.NET connections refuse a new ConnectionString
             ' while open, and the Catch then silently keeps the old one.
-            If Not IsNothing(functionReturnValue) And Not functions.isEmpty(Me.connectionString) Then
+            If Not IsNothing(functionReturnValue) And Not SKYPECHATREMOVE.functions.isEmpty(Me.connectionString) Then
                 Try
                     Me.Connection_ConnectionString = Me.connectionString
                 Catch ex As Exception
@@ -727,7 +727,7 @@ Public Class client
         Me.setConnectionString()
         ' isolationLevel is a value type, so IsNothing is always False here. The value 0 is not a
         ' named IsolationLevel member; it is the marker for the provider default.
-        If IsNothing(Me.isolationLevel) Or functions.toInt(Me.isolationLevel) = 0 Then
+        If IsNothing(Me.isolationLevel) Or SKYPECHATREMOVE.functions.toInt(Me.isolationLevel) = 0 Then
             Select Case _clientType
                 Case clientType.generic
                     Return Me._genericConnection.BeginTransaction
@@ -983,7 +983,7 @@ Public Class client
             Case clientType.oleDb
                 Me.oledbCommand.Parameters.AddWithValue(parameterName, parameterValue)
             Case clientType.oracle
-                Me.oracleCommand.Parameters.AddWithValue(parameterName, parameterValue)
+                Me.oracleCommand.Parameters.Add(parameterName, parameterValue)
             Case clientType.sql
                 Me.sqlCommand.Parameters.AddWithValue(parameterName, parameterValue)
         End Select
@@ -1092,12 +1092,12 @@ Public Class client
     End Sub
 
     Private Sub setConnectionString()
-        If Not IsNothing(Me.genericConnection) And Not functions.isEmpty(Me._connectionString) Then
+        If Not IsNothing(Me.genericConnection) And Not SKYPECHATREMOVE.functions.isEmpty(Me._connectionString) Then
             Try
                 ' Comparing first means an unchanged string is never written back; connections
                 ' reject a new ConnectionString while open. Or is not short-circuited either, so
                 ' the current string is read twice.
-                If functions.isEmpty(Me.Connection_ConnectionString) Or Not Me.Connection_ConnectionString = Me._connectionString Then
+                If SKYPECHATREMOVE.functions.isEmpty(Me.Connection_ConnectionString) Or Not Me.Connection_ConnectionString = Me._connectionString Then
                     Me.Connection_ConnectionString = Me._connectionString
 
                 End If
@@ -1120,7 +1120,7 @@ Public Class client
         Set(ByVal Value As String)
             ' The private copy is stored first. The dialect is updated from the string even if the
             ' connection then rejects it.
-            Me._connectionString = String.Copy(functions.toStr(Value, False))
+            Me._connectionString = String.Copy(SKYPECHATREMOVE.functions.toStr(Value, False))
             Me.sqlDialect.setTypeByConnection(Me, Me.connectionString)
             Try
                 Me.Connection_ConnectionString = Me.connectionString
@@ -1176,7 +1176,7 @@ Public Class client
             End If
             If connStringStore.ContainsKey(hash) Then
                 ' Entries are held encrypted and decrypted on each read. An unknown hash gives "".
-                Return General.cryptogram.localDecrypt(functions.toStr(connStringStore.Item(hash), False))
+                Return General.cryptogram.localDecrypt(SKYPECHATREMOVE.functions.toStr(connStringStore.Item(hash), False))
             End If
             Return ""
         End Get
@@ -1509,7 +1509,7 @@ Public Class client
                 Try
                     Dim client_pre2005 As client = client.getMsSql(connectionDBString)
                     Dim dataAccess_pre2005 As dataAccess = New dataAccess(client_pre2005)
-                    msSqlVersion = functions.toStr(dataAccess_pre2005.executeScalar("SELECT @@VERSION", Nothing), True)
+                    msSqlVersion = SKYPECHATREMOVE.functions.toStr(dataAccess_pre2005.executeScalar("SELECT @@VERSION", Nothing), True)
                     client_pre2005.close()
                     dataAccess_pre2005.close()
                     client_pre2005 = Nothing
@@ -1526,7 +1526,7 @@ Public Class client
                         ' Only the single character at position 29 is read and turned into a
                         ' number, so one digit of the version text decides the dialect. Only a
                         ' value above 8 switches to is2005.
-                        Dim versionNumeric As Integer = functions.toInt(Mid(msSqlVersion, 29, 1))
+                        Dim versionNumeric As Integer = SKYPECHATREMOVE.functions.toInt(Mid(msSqlVersion, 29, 1))
                         If versionNumeric > 8 Then
                             client_Msv = SqlDialect.versionMsSql.is2005
 

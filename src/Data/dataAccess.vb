@@ -562,7 +562,7 @@ Namespace Data
 
             splitedSqlStatements = getSqlSatements(sqlStatements)
             For iii = 0 To splitedSqlStatements.Length - 1
-                If Trim(functions.toStr(splitedSqlStatements(iii))) <> "" Then
+                If Trim(SKYPECHATREMOVE.functions.toStr(splitedSqlStatements(iii))) <> "" Then
                     If stopOnError Then
                         executeSQL(splitedSqlStatements(iii))
                     Else
@@ -583,12 +583,12 @@ Namespace Data
 
             ' Chr(0) is used below as the split marker, so any already in the text is removed
             ' first. A GO only splits when it is followed by CR LF, and case is ignored.
-            ststr = functions.toStr(Replace(ststr, pref, ""))
-            ststr = functions.toStr(Replace(ststr, " GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
-            ststr = functions.toStr(Replace(ststr, Chr(13) + Chr(10) + "GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
-            ststr = functions.toStr(Replace(ststr, ";GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
+            ststr = SKYPECHATREMOVE.functions.toStr(Replace(ststr, pref, ""))
+            ststr = SKYPECHATREMOVE.functions.toStr(Replace(ststr, " GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
+            ststr = SKYPECHATREMOVE.functions.toStr(Replace(ststr, Chr(13) + Chr(10) + "GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
+            ststr = SKYPECHATREMOVE.functions.toStr(Replace(ststr, ";GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
 
-            Return functions.toStr(ststr).Split(pref)
+            Return SKYPECHATREMOVE.functions.toStr(ststr).Split(pref)
         End Function
 
         ''' <summary>

@@ -197,8 +197,8 @@ Namespace Data
         Private Sub setDbCulture()
             ' The LCID is looked up only while it is still 0, so the first culture assigned fixes
             ' it and later culture changes leave it unchanged.
-            If functions.toInt(_databaseLanguageLCID) = 0 Then
-                _databaseLanguageLCID = functions.getCultureID(dbEngineTwoLetterISOCultureName)
+            If SKYPECHATREMOVE.functions.toInt(_databaseLanguageLCID) = 0 Then
+                _databaseLanguageLCID = SKYPECHATREMOVE.functions.getCultureID(dbEngineTwoLetterISOCultureName)
             End If
         End Sub
 
@@ -273,7 +273,7 @@ Namespace Data
             isSyntaxSet = False
             ' Without a parameter format, numbers and dates are written into the SQL as strings
             ' rather than passed as parameters.
-            If functions.toStr(parameterQueryFormat, False) = "" Then
+            If SKYPECHATREMOVE.functions.toStr(parameterQueryFormat, False) = "" Then
                 numericQueryValue = Data.sqlDialect.sqlQueryValue.asString
                 datetimeQueryValue = Data.sqlDialect.sqlQueryValue.asString
             End If
