@@ -1367,6 +1367,19 @@ Namespace Data
             End If
 
             Try
+                Dim idParameter As String = getParameterName("copyTableRow_id")
+                Dim source As DataRow = getDataTable("SELECT * FROM " + tableName + " WHERE " + idFieldName + "=" + idParameter, "", _
+                    New Hashtable From {{idParameter, rowID}}).Rows(0)
+                Dim values As New Hashtable, column As DataColumn, key As Object
+                For Each column In source.Table.Columns
+                    If LCase(column.ColumnName) <> LCase(idFieldName) Then values(LCase(column.ColumnName)) = source(column)
+                Next
+                If Not IsNothing(newValues) Then
+                    For Each key In newValues.Keys
+                        values(LCase(toStr(key))) = newValues(key)
+                    Next
+                End If
+                copyTableRow = updateRecord(-1, idFieldName, tableName, values, True)
                 If isTransactionCreated Then transactionCommit()
             Catch ex
                 If isTransactionCreated Then transactionRollback()
