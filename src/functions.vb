@@ -646,6 +646,25 @@ Public Module functions
     End Function
 
     ''' <summary>
+    ''' Reads key from the current web request: its query string, a cookie's value, its form, or
+    ''' for all the request's own lookup. An absent key gives "".
+    ''' </summary>
+    Public Function req(ByVal source As requestType, ByVal key As String) As String
+        Dim request As System.Web.HttpRequest = System.Web.HttpContext.Current.Request
+        Select Case source
+            Case requestType.queryString
+                Return toStr(request.QueryString(key), False)
+            Case requestType.cookie
+                If IsNothing(request.Cookies(key)) Then Return ""
+                Return toStr(request.Cookies(key).Value, False)
+            Case requestType.form
+                Return toStr(request.Form(key), False)
+            Case Else
+                Return toStr(request(key), False)
+        End Select
+    End Function
+
+    ''' <summary>
     ''' Returns the first non-empty comma-separated piece, or "" when there is none: ",,b,c" gives
     ''' "b". A piece of only spaces counts as non-empty.
     ''' </summary>
