@@ -232,7 +232,7 @@ Namespace General
             Dim retVal As String
 
             sourceBytes = encrypt(encoding.GetBytes(Source), Key)
-            retVal = Convert.ToBase64String(sourceBytes, 0, sourceBytes.Length - 1)
+            retVal = Convert.ToBase64String(sourceBytes)
             retVal = encode.replaceStandardToUrlSafeBase64(retVal)
             Return retVal
 
@@ -277,7 +277,7 @@ Namespace General
                     End If
                 End If
             Next
-            Dim retArr(counter) As Byte
+            Dim retArr(counter - 1) As Byte
             Array.Copy(retBA, retArr, counter)
             Return retArr
         End Function
