@@ -1344,16 +1344,18 @@ Namespace Data
         End Sub
 
         ''' <summary>
-        ''' Commit and rollback both close the connection, so later calls start again outside the
-        ''' transaction.
+        ''' Commit and rollback both close the connection and let the finished transaction go, so
+        ''' later calls start again outside the transaction.
         ''' </summary>
         Public Sub transactionCommit()
             client.transaction_Commit()
+            client.genericTransaction = Nothing
             client.Connection_Close()
         End Sub
 
         Public Sub transactionRollback()
             client.transaction_Rollback()
+            client.genericTransaction = Nothing
             client.Connection_Close()
         End Sub
 
