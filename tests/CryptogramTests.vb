@@ -25,6 +25,8 @@ Public Class CryptogramTests
 
     <Fact>
     Public Sub TextAndBytesRoundTripWithTheLocalKey()
+        Dim secret As String = cryptogram.localEncrypt("connection")
+        Assert.Equal("connection", New cryptogram(cryptogram.symmProvEnum.Rijndael).decrypt(secret, "test machine key"))
         Assert.Equal("connection", cryptogram.localDecrypt(cryptogram.localEncrypt("connection")))
         Dim bytes As Byte() = encode.getUtf8Bytes("local bytes")
         Assert.Equal(bytes, cryptogram.localDecrypt(cryptogram.localEncrypt(bytes)))
