@@ -1598,7 +1598,6 @@ Public Module functions
             End If
         Next
         If Not IsNothing(cache) Then
-            cacheKey = toStr(text, False).GetHashCode
             If Not cache.ContainsKey(cacheKey) Then
                 cache.Add(cacheKey, text)
             End If
