@@ -8,7 +8,7 @@ if ! dpkg -s mono-complete postgresql odbc-postgresql unixodbc >/dev/null 2>&1; 
 fi
 version=$(ls /usr/lib/postgresql | sort -n | tail -n 1)
 pg_lsclusters -h | grep -q "^$version main" || pg_createcluster "$version" main >/dev/null
-pg_ctlcluster "$version" main start 2>/dev/null || pg_ctlcluster "$version" main status >/dev/null
+pg_ctlcluster "$version" main status >/dev/null 2>&1 || pg_ctlcluster "$version" main start
 sql() { su postgres -c "psql -qtAX -c \"$1\""; }
 [ "$(sql "select 1 from pg_roles where rolname='backend'")" = 1 ] || sql "create role backend login password 'backend'"
 [ "$(sql "select 1 from pg_database where datname='backend'")" = 1 ] || sql "create database backend owner backend"

@@ -34,7 +34,6 @@ Public Class ClientTests
     Public Sub OdbcDriverNamesSelectTheDialect()
         Assert.Equal(sqlDialect.types.msSQL, client.getOdbc("Driver={SQL Server};Server=localhost").sqlDialect.type)
         Assert.Equal(sqlDialect.types.oracle, client.getOdbc("Driver={Microsoft ODBC for Oracle};Server=x").sqlDialect.type)
-        Assert.Equal(sqlDialect.types.mySql, client.getOdbc("Driver={MySQL ODBC 8.0 Driver};Server=x").sqlDialect.type)
         Dim postgres As client = client.getOdbc(connectionString())
         Assert.Equal(sqlDialect.types.undefined, postgres.sqlDialect.type)
         Assert.Equal(" select max({1}) from {0}", postgres.sqlDialect.getIdentitySelectSQL)

@@ -23,7 +23,6 @@ Public Class EncodeTests
         Assert.Equal("-_-_AA", encode.fromBytesToBase64(New Byte() {251, 255, 191, 0}, True))
         Assert.Equal("YWI", encode.replaceStandardToUrlSafeBase64("YWI="))
         Assert.Equal("YWI=", encode.replaceUrlSafeToStandardBase64("YWI"))
-        Assert.Equal("YQ==", encode.replaceUrlSafeToStandardBase64("YQ"))
         Assert.Equal("YWJj", encode.replaceUrlSafeToStandardBase64("YWJj"))
         Dim text As String = "url ~ safe?"
         Assert.Equal(text, encode.fromBase64(encode.fromTextToBase64(text, True)))

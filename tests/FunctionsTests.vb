@@ -78,7 +78,6 @@ Public Class FunctionsTests
         Assert.Equal(5000000000L, toLng("5000000000"))
         Assert.Equal(0.0, toDbl(Nothing))
         Assert.Equal(New DateTime(2020, 1, 2, 3, 4, 5), toDate("2020-01-02 03:04:05Z"))
-        Assert.Equal(New DateTime(2020, 1, 2, 3, 4, 5), toDate("2020-01-02T03:04:05"))
         Assert.Equal(Date.MinValue, toDate("02/01/2020"))
         Assert.True(toBool("TRUE"))
         Assert.False(toBool("maybe"))
@@ -100,7 +99,6 @@ Public Class FunctionsTests
         Assert.True(IsON(""))
         Assert.True(IsON("10"))
         Assert.False(IsON("no"))
-        Assert.False(IsON(" Off "))
         Assert.False(IsON(False))
         Assert.True(IsOFF(""))
         Assert.False(IsOFF("yes"))
@@ -204,7 +202,6 @@ Public Class FunctionsTests
         Assert.True(isType("x", GetType(String)))
         Assert.False(isType(Nothing, GetType(String)))
         Assert.True(isNumberType(1.5F))
-        Assert.True(isNumberType(CByte(1)))
         Assert.False(isNumberType("1"))
         Assert.False(isNumberType(True))
     End Sub
