@@ -979,7 +979,7 @@ Public Module functions
 
                 Dim typetext As String = myType.Name
                 Select Case typetext
-                    Case DbType.AnsiString.ToString, DbType.AnsiStringFixedLength.ToString, DbType.String.ToString, DbType.StringFixedLength.ToString, DbType.UInt64.ToString
+                    Case DbType.AnsiString.ToString, DbType.AnsiStringFixedLength.ToString, DbType.String.ToString, DbType.StringFixedLength.ToString
                         retObj = CType(value, String)
                     Case DbType.Binary.ToString
                         retObj = CType(value, Array)
@@ -1192,7 +1192,7 @@ Public Module functions
                 ' "hello world...".
                 lastEmptyPos = InStrRev(retStr, " ") - 1
                 If lastEmptyPos <= 0 Then
-                    lastEmptyPos = InStrRev(retStr, "&nbsp:") - 1
+                    lastEmptyPos = InStrRev(retStr, "&nbsp;") - 1
                 End If
                 If lastEmptyPos <= 0 Then
                     Return retStr & extendedText
@@ -1514,12 +1514,16 @@ Public Module functions
         fi = New FileInfo(filepath)
         extension = LCase(fi.Extension)
 
-        For Each mimeType In regKey.OpenSubKey("MIME\Database\Content Type").GetSubKeyNames
-            mtKey = regKey.OpenSubKey("MIME\Database\Content Type\" & mimeType)
-            If LCase(toStr(mtKey.GetValue("Extension"), False)) = extension Then
-                Return mimeType
-            End If
-        Next
+        Using contentTypes As RegistryKey = regKey.OpenSubKey("MIME\Database\Content Type")
+            For Each mimeType In contentTypes.GetSubKeyNames
+                mtKey = regKey.OpenSubKey("MIME\Database\Content Type\" & mimeType)
+                Using mtKey
+                    If LCase(toStr(mtKey.GetValue("Extension"), False)) = extension Then
+                        Return mimeType
+                    End If
+                End Using
+            Next
+        End Using
 
         Return defaultMimeType
     End Function

@@ -2,11 +2,12 @@ Imports SKYPECHATREMOVE.General
 Imports Xunit
 
 Public Class CryptogramTests
+    ' Each text is one whose cipher text under "a key" ends in a zero byte.
     <Theory>
-    <InlineData(cryptogram.symmProvEnum.DES)>
-    <InlineData(cryptogram.symmProvEnum.RC2)>
-    <InlineData(cryptogram.symmProvEnum.Rijndael)>
-    Public Sub TextAndBytesRoundTripWithAKey(ByVal provider As cryptogram.symmProvEnum)
+    <InlineData(cryptogram.symmProvEnum.DES, "row 547")>
+    <InlineData(cryptogram.symmProvEnum.RC2, "row 521")>
+    <InlineData(cryptogram.symmProvEnum.Rijndael, "row 910")>
+    Public Sub TextAndBytesRoundTripWithAKey(ByVal provider As cryptogram.symmProvEnum, ByVal endsInZero As String)
         Dim crypt As New cryptogram(provider)
         Dim secret As String = crypt.encrypt("Grüße, world", "a key")
         Assert.NotEqual("Grüße, world", secret)
@@ -15,6 +16,11 @@ Public Class CryptogramTests
         Dim bytes As Byte() = encode.getUtf8Bytes("some bytes to hide")
         Dim cipher As Byte() = crypt.encrypt(bytes, "a key")
         Assert.Equal(bytes, crypt.decrypt(cipher, "a key"))
+
+        bytes = encode.getUtf8Bytes(endsInZero)
+        Assert.Equal(bytes, crypt.decrypt(crypt.encrypt(bytes, "a key"), "a key"))
+        Dim binary As Byte() = {0, 255, 128, 200}
+        Assert.Equal(binary, crypt.decrypt(crypt.encrypt(binary, "a key"), "a key"))
     End Sub
 
     <Fact>

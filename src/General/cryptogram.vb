@@ -266,32 +266,8 @@ Namespace General
             objCryptStream.FlushFinalBlock()
 
 
-            ' GenerateByteArray of encrypted Data
-            Dim retBA As Byte() = objMemStream.GetBuffer()
-
-            Dim counter As Integer
-            For counter = 0 To retBA.Length - 1
-                If retBA(counter) = 0 Then
-                    If isZeroToEnd(retBA, counter) Then
-                        Exit For
-                    End If
-                End If
-            Next
-            Dim retArr(counter - 1) As Byte
-            Array.Copy(retBA, retArr, counter)
-            Return retArr
-        End Function
-        Private Function isZeroToEnd(ByVal bArr As Byte(), ByVal startIndex As Integer) As Boolean
-            For counter As Integer = startIndex To bArr.Length - 1
-                If Not bArr(counter) = 0 Then
-                    Return False
-                Else
-                    If counter > startIndex + 100 Then
-                        Return True
-                    End If
-                End If
-            Next
-            Return True
+            ' GenerateByteArray of encrypted Data, all of it: a cipher text may end in zero bytes
+            Return objMemStream.ToArray()
         End Function
         Public Function decrypt(ByVal Source() As Byte, ByVal Key As String) As Byte()
             ' Create a Stream for decryption
@@ -309,11 +285,13 @@ Namespace General
             mobjCryptoService.IV = getLegalIV(Key)
 
             ' Create CryptoStream for reading and for decryption using KEY and IV.
-            Dim objDecryptor As ICryptoTransform = mobjCryptoService.CreateDecryptor()
-            Dim objCryptStream As New CryptoStream( _
-                objMemStream, objDecryptor, CryptoStreamMode.Read)
-            Dim objStreamReader As New StreamReader(objCryptStream)
-            Return encoding.GetBytes(objStreamReader.ReadToEnd())
+            Using objDecryptor As ICryptoTransform = mobjCryptoService.CreateDecryptor(), _
+                objCryptStream As New CryptoStream(objMemStream, objDecryptor, CryptoStreamMode.Read), _
+                objPlainStream As New MemoryStream()
+                ' The plain bytes are copied as they are; they need not be text.
+                objCryptStream.CopyTo(objPlainStream)
+                Return objPlainStream.ToArray()
+            End Using
         End Function
         Public Function decrypt(ByVal Source As String, ByVal Key As String) As String
             Dim bytesBuff As Byte()
@@ -357,14 +335,13 @@ Namespace General
             mobjCryptoService.Key = getLegalKey(key)
             mobjCryptoService.IV = getLegalIV(key)
             ' Create CryptoStream for reading and for decryption using KEY and IV.
-            Dim objDecryptor As ICryptoTransform = mobjCryptoService.CreateDecryptor()
-            Dim objCryptStream As New CryptoStream( _
-                objMemStream, objDecryptor, CryptoStreamMode.Read)
-            Dim objStreamReader As New StreamReader(objCryptStream)
+            Using objDecryptor As ICryptoTransform = mobjCryptoService.CreateDecryptor(), _
+                objCryptStream As New CryptoStream(objMemStream, objDecryptor, CryptoStreamMode.Read), _
+                objStreamReader As New StreamReader(objCryptStream)
 
-
-            ' Read and convert the decrypted stream to a string and return the result
-            Return objStreamReader.ReadToEnd()
+                ' Read and convert the decrypted stream to a string and return the result
+                Return objStreamReader.ReadToEnd()
+            End Using
         End Function
 #End Region
 
