@@ -26,6 +26,16 @@ Public Class BulkDeleteTests
     End Sub
 
     <Fact>
+    Public Sub DeletesInBatchesUpToTheLimit()
+        Dim statements As Integer = 0
+        AddHandler db.client.sqlDialect.prepareSqlStatementEvent, Sub(ByRef sql As String) If sql.StartsWith("delete") Then statements += 1
+        Dim message As String = db.bulkDelete("t_bulk", "id", New Long() {1, 2, 3, 4, 5, 6}, 5, 3)
+        Assert.Equal("BulkDelete stops at delete record limit: 5." & vbCrLf, message)
+        Assert.Equal(2, statements)
+        Assert.Equal(New Object() {6, 7, 8}, ids())
+    End Sub
+
+    <Fact>
     Public Sub ErrorsAreReturnedAsText()
         Assert.StartsWith("BulkDelete error description: ", db.bulkDelete("t_missing", "id", New Long() {1}))
     End Sub

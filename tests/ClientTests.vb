@@ -40,6 +40,13 @@ Public Class ClientTests
     End Sub
 
     <Fact>
+    Public Sub ARejectedConnectionStringStaysOutOfTheError()
+        Dim ex As Exception = Assert.Throws(Of Exception)(Function() client.getOdbc("Driver={PostgreSQL Unicode};Pwd=secret;broken"))
+        Assert.Contains("cannot accept connection string", ex.Message)
+        Assert.DoesNotContain("secret", ex.Message)
+    End Sub
+
+    <Fact>
     Public Sub ANewInstanceHasItsOwnConnectionAndTheSameDialect()
         Dim original As client = client.getOdbc(connectionString())
         Dim copy As client = original.getNewInstance()

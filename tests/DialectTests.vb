@@ -13,6 +13,12 @@ Public Class DialectTests
     End Sub
 
     <Fact>
+    Public Sub TheEngineCultureSetsItsLanguageID()
+        db.client.sqlDialect.dbEngineTwoLetterISOCultureName = "it-IT"
+        Assert.Equal(New Globalization.CultureInfo("it-IT").LCID, db.client.sqlDialect.databaseLanguageLCID)
+    End Sub
+
+    <Fact>
     Public Sub RecordsAreDoubledUntilThereAreEnough()
         db.executeSQL("INSERT INTO t_dialect (name) VALUES ('a')")
         db.client.sqlDialect.doubleRecordSqlsTemplate = "CREATE TABLE {1} AS SELECT {2} FROM {0};INSERT INTO {0}({2}) SELECT {2} FROM {1}"

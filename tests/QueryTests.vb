@@ -32,6 +32,10 @@ Public Class QueryTests
         Assert.Null(db.getRow("SELECT name FROM t_query", 3))
         Assert.Equal(New Object() {"Alan", 41}, db.getRowValues("t_query", 2, "name, age").ToArray())
         Assert.Empty(db.getRowValues("SELECT * FROM t_query WHERE id = 99"))
+        For i As Integer = 1 To 1000
+            db.getRow("SELECT 1")
+        Next
+        Assert.Equal("Ada", db.getRow("SELECT name FROM t_query ORDER BY id")("name"))
     End Sub
 
     <Fact>

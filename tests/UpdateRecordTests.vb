@@ -46,6 +46,13 @@ Public Class UpdateRecordTests
     End Sub
 
     <Fact>
+    Public Sub TheDataAdapterRollsBackWhenTheRowsCannotBeRead()
+        db.alternativeUpdate = True
+        Assert.Throws(Of Exception)(Function() db.updateRecord(-1, "id", "t_update", row("height", 1), True))
+        Assert.False(db.transInProgres)
+    End Sub
+
+    <Fact>
     Public Sub MistakesAreRefused()
         Dim ex As Exception = Assert.Throws(Of Exception)(Sub() db.updateRecord(New ArrayList From {1, 2}, "id", "t_update", New ArrayList From {row("age", 1)}))
         Assert.Contains("Length of ids array", ex.Message)

@@ -1127,7 +1127,8 @@ Public Class client
 
             Catch err As Exception
                 Dim err_msg As String = "Lanranex client object: Connection string error.{0}Details: database client ""{1}"" cannot accept connection string :{2}{0}{0}Change connection string and/or client."
-                err_msg = String.Format(err_msg, vbCrLf, ToString, _connectionString & vbCrLf & " Error message:" & err.Message)
+                ' The connection string is left out of the message: it may hold a password.
+                err_msg = String.Format(err_msg, vbCrLf, ToString, vbCrLf & " Error message:" & err.Message)
                 ' The provider's message comes first. The thrown exception is a plain
                 ' System.Exception and does not carry the original as its inner exception.
                 Throw New System.Exception(err.Message & " " & err_msg)

@@ -152,6 +152,7 @@ Namespace Data
             Try
                 client.genericDataReader = client.Command_ExecuteReader
             Catch sql As Exception
+                If IsNothing(client.genericTransaction) Then client.Connection_Close()
                 throwSql(sqlStatement, sql)
             End Try
         End Sub
@@ -306,7 +307,7 @@ Namespace Data
                 If Not keyName.StartsWith(getParameterName("")) Then
                     newName = getParameterName(keyName)
                     setInternalParemeterNames.Add(newName, parameters(keyName))
-                    sqlStatement = Replace(sqlStatement, keyName, newName)
+                    sqlStatement = RegularExpressions.Regex.Replace(sqlStatement, "(?<![\w@])" + RegularExpressions.Regex.Escape(keyName) + "(?!\w)", newName)
                 Else
                     setInternalParemeterNames.Add(keyName, parameters(keyName))
                 End If
@@ -546,9 +547,10 @@ Namespace Data
                 client.Command_CommandText = sqlStatement
 
                 client.Command_ExecuteNonQuery()
-                If Not isConnOpened Then client.Connection_Close()
             Catch sql As Exception
                 throwSql(sqlStatement, sql)
+            Finally
+                If Not isConnOpened Then client.Connection_Close()
             End Try
         End Sub
 
@@ -622,9 +624,9 @@ Namespace Data
                 retVal = client.Command_ExecuteScalar()
             Catch sql As Exception
                 throwSql(sqlStatement, sql)
+            Finally
+                If Not isConnOpened Then client.Connection_Close()
             End Try
-
-            If Not isConnOpened Then client.Connection_Close()
 
             Return retVal
         End Function
@@ -704,7 +706,7 @@ Namespace Data
             ReDim ihashs(ids.Count - 1)
 
             For ilist = 0 To ids.Count - 1
-                iid(ilist) = CInt(ids(ilist))
+                iid(ilist) = CLng(ids(ilist))
                 ihashs(ilist) = fieldValues(ilist)
             Next
 
@@ -908,7 +910,7 @@ Namespace Data
                                     sql = Replace(Replace(client.sqlDialect.getIdentitySelectSQL, "{0}", tableName), "{1}", idFieldName)
                                     client.sqlDialect.prepareSqlStatement(tableScripts)
                                     fillDataSet(sql, updateSql)
-                                    rowIds(iii) = CInt(defaultDataset.Tables(updateSql).Rows(0)(0))
+                                    rowIds(iii) = CLng(defaultDataset.Tables(updateSql).Rows(0)(0))
                                 Catch ex
                                     rowIds(iii) = -1
                                 End Try
@@ -1070,9 +1072,9 @@ Namespace Data
                 transIsCreated = True
             End If
 
-            myDataTable = fillDataSet(rowSql, updateId).Tables(updateId)
-
             Try
+                myDataTable = fillDataSet(rowSql, updateId).Tables(updateId)
+
                 For iii = 0 To ids.Length - 1
                     id = ids(iii)
                     fld = fieldValues(iii)
@@ -1109,7 +1111,7 @@ Namespace Data
                                 ' Each loaded row is compared by id, and only the fields the
                                 ' caller supplied are overwritten. Other columns keep their loaded
                                 ' values.
-                                If CInt(myDataTable.Rows(counter)(idFieldName)) = id Then
+                                If CLng(myDataTable.Rows(counter)(idFieldName)) = id Then
                                     For Each tmps In fld.Keys
                                         myDataTable.Rows(counter)(tmps) = fld(tmps)
                                     Next
@@ -1127,7 +1129,7 @@ Namespace Data
 
                                 updateSql = updateId + "ID"
                                 fillDataSet(Replace(Replace(client.sqlDialect.getIdentitySelectSQL, "{0}", tableName), "{1}", idFieldName), updateSql)
-                                rowIds(iii) = CInt(defaultDataset.Tables(updateSql).Rows(0)(0))
+                                rowIds(iii) = CLng(defaultDataset.Tables(updateSql).Rows(0)(0))
                             Else
                                 rowIds(iii) = -1
                             End If
@@ -1217,16 +1219,16 @@ Namespace Data
 
             allParentsSql = "select " + idColumnName + ", " + idRefColumnName + " from " + tableName
             If sqlWhere <> "" Then allParentsSql = allParentsSql + " where " + sqlWhere
-            ' The lowercased statement is also the cache key, so two calls differing only in
-            ' letter case share one cached table. The cache belongs to this instance only.
-            allParentsSql = allParentsSql.ToLower
+            ' The lowercased statement is the cache key, so two calls differing only in letter
+            ' case share one cached table. The cache belongs to this instance only.
+            Dim cacheKey As String = allParentsSql.ToLower
 
             id = id
 
             table = Nothing
             If cache Then
-                If parentsCache.ContainsKey(allParentsSql) Then
-                    table = parentsCache(allParentsSql)
+                If parentsCache.ContainsKey(cacheKey) Then
+                    table = parentsCache(cacheKey)
                 Else
                     loadRecords = True
                 End If
@@ -1239,7 +1241,7 @@ Namespace Data
                 ' The default view is sorted on the id column before it is used for the parent
                 ' lookups below.
                 table.DefaultView.Sort = idColumnName
-                If cache Then parentsCache.Add(allParentsSql, table)
+                If cache Then parentsCache.Add(cacheKey, table)
             End If
 
             resut = New ArrayList
@@ -1290,12 +1292,14 @@ Namespace Data
 
 
         ''' <summary>
-        ''' Each call adds a new generated table to defaultDataset, which stays there until cleared.
+        ''' The rows' table is taken out of defaultDataset again, so repeated calls never use up the
+        ''' generated table names.
         ''' </summary>
         Public Function getRows(ByVal sqlStatement As String) As DataRowCollection
             Dim myDataTable As DataTable, arrList As New ArrayList, tableName As String
             tableName = generatedTableName()
             myDataTable = fillDataSet(sqlStatement, tableName).Tables(tableName)
+            defaultDataset.Tables.Remove(myDataTable)
 
             Return myDataTable.Rows
         End Function
@@ -1627,7 +1631,7 @@ Namespace Data
             ''' entries are ignored so the rest are still cleared.
             ''' </summary>
             Public Sub clear()
-                Dim dataKey As String, tbl As DataTable
+                Dim dataKey As Object, tbl As DataTable
 
                 For Each dataKey In store.Keys
                     Try
@@ -1734,8 +1738,8 @@ Namespace Data
 
         Public Function bulkDelete(ByVal tableName As String, ByVal idColumnName As String, ByVal ids() As Long, Optional ByVal deleteLimitRecords As Integer = 1000 * 1000, Optional ByVal recordsDeleteAtOnce As Integer = 100) As String
             Dim sqlUp As String = Nothing, ii As Integer, id As Long, recCounter As Integer, sqlDe As New System.Text.StringBuilder, deleteEndLimit As Integer
-            If deleteLimitRecords < ids.Length - 1 And deleteLimitRecords > 0 Then
-                deleteEndLimit = deleteLimitRecords
+            If deleteLimitRecords < ids.Length And deleteLimitRecords > 0 Then
+                deleteEndLimit = deleteLimitRecords - 1
             Else
                 deleteEndLimit = ids.Length - 1
             End If
@@ -1750,10 +1754,10 @@ Namespace Data
                     End If
                     sqlDe.Append(idColumnName + "=" + Convert.ToString(id))
 
-                    ' A statement runs when the counter reaches deleteLimitRecords or at the last
-                    ' id. For example, 5 ids with the defaults give one "delete ... where id=...
-                    ' or ..." statement.
-                    If deleteLimitRecords = recCounter Or ii = ids.Length - 1 Then
+                    ' A statement runs when the counter reaches recordsDeleteAtOnce or at the last
+                    ' id to delete. For example, 5 ids with the defaults give one "delete ... where
+                    ' id=... or ..." statement.
+                    If recordsDeleteAtOnce = recCounter Or ii = deleteEndLimit Then
                         executeSQL(sqlDe.ToString)
                         sqlDe = New System.Text.StringBuilder
                         recCounter = 0
@@ -1763,7 +1767,7 @@ Namespace Data
                 Next
 
                 If deleteEndLimit < ids.Length - 1 Then
-                    sqlUp = sqlUp + String.Format("BulkDelete stops at delete record limit: {0}.", deleteEndLimit) + Chr(13) + Chr(10)
+                    sqlUp = sqlUp + String.Format("BulkDelete stops at delete record limit: {0}.", deleteLimitRecords) + Chr(13) + Chr(10)
                 End If
             Catch ex As Exception
                 sqlUp = sqlUp + "BulkDelete error description: " + ex.Message + Chr(13) + Chr(10)

@@ -144,22 +144,31 @@ Namespace Data
 
         End Function
         Public Function getDataTableAsNewInstance(ByVal sql As String, ByVal client As client, Optional ByVal tableName As String = "", Optional ByVal parameters As Hashtable = Nothing) As DataTable
-            Dim da As New dataAccess(client)
-            Dim data As DataTable = da.getDataTable(sql, tableName, parameters).Copy
-            da.close()
+            Dim da As New dataAccess(client), data As DataTable
+            Try
+                data = da.getDataTable(sql, tableName, parameters).Copy
+            Finally
+                da.close()
+            End Try
             Return data
         End Function
 
         Public Function executeScalarAsNewInstance(ByVal sqlStatement As String, ByVal client As client, Optional ByVal parameters As Hashtable = Nothing) As Object
-            Dim da As New dataAccess(client)
-            Dim value As Object = da.executeScalar(sqlStatement, parameters)
-            da.close()
+            Dim da As New dataAccess(client), value As Object
+            Try
+                value = da.executeScalar(sqlStatement, parameters)
+            Finally
+                da.close()
+            End Try
             Return value
         End Function
         Public Sub executeSQLAsNewInstance(ByVal sqlStatement As String, ByVal client As client, Optional ByVal parameters As Hashtable = Nothing)
             Dim da As New dataAccess(client)
-            da.executeSQL(sqlStatement, parameters)
-            da.close()
+            Try
+                da.executeSQL(sqlStatement, parameters)
+            Finally
+                da.close()
+            End Try
         End Sub
         Public Sub clearRowValues(ByVal dRow As DataRow)
             Dim intR As Integer

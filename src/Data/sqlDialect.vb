@@ -195,11 +195,8 @@ Namespace Data
         Private _databaseLanguageLCID As Int32
        
         Private Sub setDbCulture()
-            ' The LCID is looked up only while it is still 0, so the first culture assigned fixes
-            ' it and later culture changes leave it unchanged.
-            If SKYPECHATREMOVE.functions.toInt(_databaseLanguageLCID) = 0 Then
-                _databaseLanguageLCID = SKYPECHATREMOVE.functions.getCultureID(dbEngineTwoLetterISOCultureName)
-            End If
+            ' The LCID follows every culture assigned.
+            _databaseLanguageLCID = SKYPECHATREMOVE.functions.getCultureID(dbEngineTwoLetterISOCultureName)
         End Sub
 
         Private Function isOdbc(ByVal connection As Object) As Boolean
