@@ -273,12 +273,6 @@ Namespace Data
                 End If
             End While
 
-            keyEnumerator = internalParameters.Keys.GetEnumerator
-            While keyEnumerator.MoveNext()
-                key = keyEnumerator.Current
-
-            End While
-
         End Sub
 
         Private Function setInternalParemeterNames(ByRef sqlStatement As String, ByVal parameters As Hashtable) As Hashtable
@@ -400,7 +394,6 @@ Namespace Data
                     Else
                         sqlStatement = Replace(sqlStatement, functions.getParameterName(parameterKeys(newParameterCount)), client.sqlDialect.parameterQueryFormat)
                     End If
-                    sqlStatement = Replace(sqlStatement, functions.getParameterName(parameterKeys(newParameterCount)), client.sqlDialect.parameterQueryFormat)
                 Next
             End If
         End Sub
@@ -430,7 +423,6 @@ Namespace Data
             ' table.
             sqlStatement = "SELECT * FROM " + dbTableName + " WHERE (1 = 0)"
             setDataReader(sqlStatement)
-            schemaTable = New DataTable()
             schemaTable = client.DataReader_GetSchemaTable()
             schemaTable.TableName = dbTableName
             client.DataReader_Close()
@@ -477,7 +469,6 @@ Namespace Data
             Dim dRcnt As Integer, recNo As Integer, hashTable As Hashtable, dt As DataTable
 
             hashTable = New Hashtable
-            dt = New DataTable
             ' Both list helpers reuse this dataset table name, so each call replaces the previous
             ' result table.
             Dim dataTableName As String = "tmpHashtable"
@@ -501,7 +492,6 @@ Namespace Data
         Public Function getArrayList(ByVal sqlStatement As String) As ArrayList
             Dim dRcnt As Integer, recNo As Integer, dt As DataTable, arrayList As New ArrayList()
 
-            dt = New DataTable
             Dim dataTableName As String = "tmpHashtable"
             removeDatasetTable(dataTableName)
 
@@ -742,7 +732,7 @@ Namespace Data
         ''' when the SQL is built.
         ''' </summary>
         Private Function basic_updateRecord(ByVal ids() As Long, ByVal idFieldName As String, ByVal tableName As String, ByVal fieldValues() As Hashtable, ByVal isIdReturned As Boolean) As Long()
-            Dim columnName As String, counter As Integer, tableColumns As ArrayList, fld As Hashtable, columnColumnCount As Integer, _
+            Dim columnName As String, counter As Integer, tableColumns As ArrayList, fld As Hashtable, _
                tmpfld As Hashtable, tmpk As IEnumerator, tmps As String, id As Long, isOnlyInserted As Boolean, _
                isInsert As Boolean, merges As Integer, sql As String, rowIds() As Long, tableScripts As String, _
                parameters As Hashtable, columnParameterName As StringBuilder, columnMergeNames As StringBuilder, isParameters As Boolean, isComaNeeded As Boolean, _
@@ -798,8 +788,6 @@ Namespace Data
                     isOnlyInserted = False
                 End If
             Next
-
-            columnColumnCount = tableColumns.Count
 
             If Not tableColumns.Contains(idFieldName.ToLower) Then
                 tableColumns.Add(idFieldName.ToLower)
@@ -981,7 +969,7 @@ Namespace Data
         ''' Existing rows are loaded, changed in memory, and written back by updateDataSet.
         ''' </summary>
         Private Function alternative_updateRecord(ByVal ids() As Long, ByVal idFieldName As String, ByVal tableName As String, ByVal fieldValues() As Hashtable, ByVal isIdReturned As Boolean) As Long()
-            Dim columnName As String, counter As Integer, tableColumns As ArrayList, fld As Hashtable, columnColumnCount As Integer, _
+            Dim columnName As String, counter As Integer, tableColumns As ArrayList, fld As Hashtable, _
                tmpfld As Hashtable, tmpk As IEnumerator, tmps As String, id As Long, isOnlyInserted As Boolean, _
                isInsert As Boolean, merges As Integer, rowIds() As Long, myDataTable As DataTable, _
                transIsCreated As Boolean = False, isIdOk As Boolean, _
@@ -1035,7 +1023,6 @@ Namespace Data
                 End If
             Next
 
-            columnColumnCount = tableColumns.Count
             isIdOk = True
 
             ' The id column is always selected so that loaded rows can be matched by id. isIdOk
@@ -1223,8 +1210,6 @@ Namespace Data
             ' case share one cached table. The cache belongs to this instance only.
             Dim cacheKey As String = allParentsSql.ToLower
 
-            id = id
-
             table = Nothing
             If cache Then
                 If parentsCache.ContainsKey(cacheKey) Then
@@ -1244,8 +1229,6 @@ Namespace Data
                 If cache Then parentsCache.Add(cacheKey, table)
             End If
 
-            resut = New ArrayList
-            columnvalues = New ArrayList
             parentID = 0
 
             resut.Add(id)
@@ -1296,7 +1279,7 @@ Namespace Data
         ''' generated table names.
         ''' </summary>
         Public Function getRows(ByVal sqlStatement As String) As DataRowCollection
-            Dim myDataTable As DataTable, arrList As New ArrayList, tableName As String
+            Dim myDataTable As DataTable, tableName As String
             tableName = generatedTableName()
             myDataTable = fillDataSet(sqlStatement, tableName).Tables(tableName)
             defaultDataset.Tables.Remove(myDataTable)
@@ -1430,7 +1413,7 @@ Namespace Data
         ''' </summary>
         Public Function getSchemaData(ByVal tableName As String, ByVal columnName As String, ByVal schemaColumn As Data.dataAccess.schemaColumn, _
             Optional ByVal ignoreCachedSchemas As Boolean = False)
-            Dim schemaData As DataTable, i As Integer = 0, mssage As String, excMssg As String
+            Dim schemaData As DataTable, i As Integer = 0, message As String
 
             schemaData = getCachedSchemaData(tableName, ignoreCachedSchemas)
 
@@ -1443,9 +1426,8 @@ Namespace Data
             If Not ignoreCachedSchemas Then
                 Return getSchemaData(tableName, columnName, schemaColumn, True)
             Else
-                mssage = "Lanranex dataAccess.getSchemaData error: There is no valid database table column: " + tableName + "." + columnName + "."
-                excMssg = "Lanranex dataAccess.getSchemaData error: There is no valid database column name"
-                throwError(New Exception(mssage), mssage)
+                message = "Lanranex dataAccess.getSchemaData error: There is no valid database table column: " + tableName + "." + columnName + "."
+                throwError(New Exception(message), message)
             End If
 
             Return Nothing
