@@ -223,7 +223,7 @@ Namespace Data
 
             client.Command_Parameters_Clear()
 
-            internalParameters = setInternalParemeterNames(sqlStatement, parameters)
+            internalParameters = setInternalParameterNames(sqlStatement, parameters)
 
             keyEnumerator = internalParameters.Keys.GetEnumerator
             Dim iix As Integer = 0
@@ -275,11 +275,11 @@ Namespace Data
 
         End Sub
 
-        Private Function setInternalParemeterNames(ByRef sqlStatement As String, ByVal parameters As Hashtable) As Hashtable
+        Private Function setInternalParameterNames(ByRef sqlStatement As String, ByVal parameters As Hashtable) As Hashtable
             Dim keyEnumerator As IEnumerator, key As String, _
                 keysArray() As String, iii As Integer, keyName As String, newName As String
 
-            setInternalParemeterNames = New Hashtable
+            setInternalParameterNames = New Hashtable
 
             keyEnumerator = parameters.Keys.GetEnumerator
             Dim iix As Integer = 0
@@ -300,10 +300,10 @@ Namespace Data
                 keyName = keysArray(iii)
                 If Not keyName.StartsWith(getParameterName("")) Then
                     newName = getParameterName(keyName)
-                    setInternalParemeterNames.Add(newName, parameters(keyName))
+                    setInternalParameterNames.Add(newName, parameters(keyName))
                     sqlStatement = RegularExpressions.Regex.Replace(sqlStatement, "(?<![\w@])" + RegularExpressions.Regex.Escape(keyName) + "(?!\w)", newName)
                 Else
-                    setInternalParemeterNames.Add(keyName, parameters(keyName))
+                    setInternalParameterNames.Add(keyName, parameters(keyName))
                 End If
             Next
 
@@ -322,7 +322,7 @@ Namespace Data
             Dim newParameterCount As Integer, parameterKeys() As String
 
             client.Command_Parameters_Clear()
-            internalParameters = setInternalParemeterNames(sqlStatement, parameters)
+            internalParameters = setInternalParameterNames(sqlStatement, parameters)
 
             tmpHashTable = New Hashtable
             newParameters = New ArrayList
@@ -466,7 +466,7 @@ Namespace Data
         ''' value is kept.
         ''' </summary>
         Public Function getHashTable(ByVal sqlStatement As String) As Hashtable
-            Dim dRcnt As Integer, recNo As Integer, hashTable As Hashtable, dt As DataTable
+            Dim lastRow As Integer, recNo As Integer, hashTable As Hashtable, dt As DataTable
 
             hashTable = New Hashtable
             ' Both list helpers reuse this dataset table name, so each call replaces the previous
@@ -476,9 +476,9 @@ Namespace Data
 
             dt = fillDataSet(sqlStatement, dataTableName).Tables(dataTableName)
 
-            dRcnt = dt.Rows.Count - 1
+            lastRow = dt.Rows.Count - 1
             SyncLock hashTable
-                For recNo = 0 To dRcnt
+                For recNo = 0 To lastRow
                     If Not hashTable.ContainsKey(dt.Rows(recNo)(0)) Then hashTable.Add(dt.Rows(recNo)(0), dt.Rows(recNo)(1))
                 Next
             End SyncLock
@@ -490,16 +490,16 @@ Namespace Data
         ''' Only the first column of each row is returned, in row order.
         ''' </summary>
         Public Function getArrayList(ByVal sqlStatement As String) As ArrayList
-            Dim dRcnt As Integer, recNo As Integer, dt As DataTable, arrayList As New ArrayList()
+            Dim lastRow As Integer, recNo As Integer, dt As DataTable, arrayList As New ArrayList()
 
             Dim dataTableName As String = "tmpHashtable"
             removeDatasetTable(dataTableName)
 
             dt = fillDataSet(sqlStatement, dataTableName).Tables(dataTableName)
 
-            dRcnt = dt.Rows.Count - 1
+            lastRow = dt.Rows.Count - 1
             SyncLock arrayList
-                For recNo = 0 To dRcnt
+                For recNo = 0 To lastRow
                     arrayList.Add(dt.Rows(recNo)(0))
                 Next
             End SyncLock
@@ -569,18 +569,18 @@ Namespace Data
         End Sub
 
         Public Function getSqlSatements(ByVal sqlStatements As String) As String()
-            Dim ststr As String, pref As String
-            ststr = sqlStatements
-            pref = Chr(0)
+            Dim text As String, marker As String
+            text = sqlStatements
+            marker = vbNullChar
 
-            ' Chr(0) is used below as the split marker, so any already in the text is removed
+            ' vbNullChar is used below as the split marker, so any already in the text is removed
             ' first. A GO only splits when it is followed by CR LF, and case is ignored.
-            ststr = SKYPECHATREMOVE.functions.toStr(Replace(ststr, pref, ""))
-            ststr = SKYPECHATREMOVE.functions.toStr(Replace(ststr, " GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
-            ststr = SKYPECHATREMOVE.functions.toStr(Replace(ststr, Chr(13) + Chr(10) + "GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
-            ststr = SKYPECHATREMOVE.functions.toStr(Replace(ststr, ";GO" + Chr(13) + Chr(10), pref, , , CompareMethod.Text))
+            text = SKYPECHATREMOVE.functions.toStr(Replace(text, marker, ""))
+            text = SKYPECHATREMOVE.functions.toStr(Replace(text, " GO" + vbCrLf, marker, , , CompareMethod.Text))
+            text = SKYPECHATREMOVE.functions.toStr(Replace(text, vbCrLf + "GO" + vbCrLf, marker, , , CompareMethod.Text))
+            text = SKYPECHATREMOVE.functions.toStr(Replace(text, ";GO" + vbCrLf, marker, , , CompareMethod.Text))
 
-            Return SKYPECHATREMOVE.functions.toStr(ststr).Split(pref)
+            Return SKYPECHATREMOVE.functions.toStr(text).Split(marker)
         End Function
 
         ''' <summary>
@@ -588,7 +588,7 @@ Namespace Data
         ''' </summary>
         Public ReadOnly Property getSqlStatementDelimiter() As String
             Get
-                Return Chr(13) + Chr(10) + "GO" + Chr(13) + Chr(10)
+                Return vbCrLf + "GO" + vbCrLf
             End Get
         End Property
 
@@ -727,17 +727,17 @@ Namespace Data
         End Function
 
         ''' <summary>
-        ''' An id equal to merges (-1) means insert; any other id updates the row with that id.
+        ''' An id equal to newRecordId (-1) means insert; any other id updates the row with that id.
         ''' Field names are lowercased here and put back into their real case from the cached schema
         ''' when the SQL is built.
         ''' </summary>
         Private Function basic_updateRecord(ByVal ids() As Long, ByVal idFieldName As String, ByVal tableName As String, ByVal fieldValues() As Hashtable, ByVal isIdReturned As Boolean) As Long()
             Dim columnName As String, counter As Integer, tableColumns As ArrayList, fld As Hashtable, _
-               tmpfld As Hashtable, tmpk As IEnumerator, tmps As String, id As Long, isOnlyInserted As Boolean, _
-               isInsert As Boolean, merges As Integer, sql As String, rowIds() As Long, tableScripts As String, _
-               parameters As Hashtable, columnParameterName As StringBuilder, columnMergeNames As StringBuilder, isParameters As Boolean, isComaNeeded As Boolean, _
-               columnParameterValue As String, transIsCreated As Boolean = False, pk As String, iii As Integer
-            Dim updateId As String, updateSql As String, newValue As Object
+               givenFields As Hashtable, keyEnumerator As IEnumerator, key As String, id As Long, isOnlyInserted As Boolean, _
+               isInsert As Boolean, newRecordId As Integer, sql As String, rowIds() As Long, tableScripts As String, _
+               parameters As Hashtable, columnsSql As StringBuilder, valuesSql As StringBuilder, isParameters As Boolean, isFirstColumn As Boolean, _
+               parameterName As String, transIsCreated As Boolean = False, fieldName As String, iii As Integer
+            Dim updateId As String, idTableName As String, newValue As Object
             Dim ex As Exception
 
             ReDim rowIds(ids.Length - 1)
@@ -747,7 +747,7 @@ Namespace Data
 
             isOnlyInserted = True
             isInsert = False
-            merges = -1
+            newRecordId = -1
 
             client.sqlDialect.prepareSqlStatement(updateId)
             client.sqlDialect.prepareSqlStatement(tableName)
@@ -760,20 +760,20 @@ Namespace Data
             'get table column counts and insert if  neede
             For iii = 0 To ids.Length - 1
                 fld = New Hashtable
-                tmpfld = fieldValues(iii)
+                givenFields = fieldValues(iii)
                 If IsNothing(fieldValues(iii)) Then Throw New Exception("Lanranex dataAccess.updateRecord error: fieldValues object is nothing!")
-                tmpk = tmpfld.Keys.GetEnumerator
+                keyEnumerator = givenFields.Keys.GetEnumerator
 
-                While tmpk.MoveNext
-                    tmps = tmpk.Current
-                    pk = tmps.ToString.ToLower
-                    If Not tableColumns.Contains(pk) Then tableColumns.Add(pk)
+                While keyEnumerator.MoveNext
+                    key = keyEnumerator.Current
+                    fieldName = key.ToString.ToLower
+                    If Not tableColumns.Contains(fieldName) Then tableColumns.Add(fieldName)
 
-                    newValue = tmpfld(tmps)
+                    newValue = givenFields(key)
                     If convertNothingToDBNullOnUpdate Then
                         If IsNothing(newValue) Then newValue = DBNull.Value
                     End If
-                    fld.Add(pk, newValue)
+                    fld.Add(fieldName, newValue)
                 End While
                 fieldValues(iii) = fld
 
@@ -782,7 +782,7 @@ Namespace Data
                 ' wanted. That keeps at most one insert per call in those cases, so the identity
                 ' lookup reads that single row's id.
                 If isInsert And (Not IsNothing(client.genericTransaction) Or isIdReturned) Then Throw New Exception("Lanranex dataAccess object: An exception has occurred. Details: updateRecord can't insert more then one record at once when inserted id is required!")
-                If ids(iii) = merges Then
+                If ids(iii) = newRecordId Then
                     isInsert = True
                 Else
                     isOnlyInserted = False
@@ -810,72 +810,72 @@ Namespace Data
                 For iii = 0 To ids.Length - 1
                     id = ids(iii)
                     fld = fieldValues(iii)
-                    columnParameterName = New System.Text.StringBuilder
-                    columnMergeNames = New StringBuilder
+                    columnsSql = New System.Text.StringBuilder
+                    valuesSql = New StringBuilder
                     tableScripts = ""
                     isOnlyInserted = False
 
-                    If IsNothing(fieldValues(iii)) And id = merges Then
+                    If IsNothing(fieldValues(iii)) And id = newRecordId Then
                         isOnlyInserted = True
-                    ElseIf fieldValues(iii).Keys.Count = 1 And id = merges And fieldValues(iii).ContainsKey(idFieldName) Then
+                    ElseIf fieldValues(iii).Keys.Count = 1 And id = newRecordId And fieldValues(iii).ContainsKey(idFieldName) Then
                         isOnlyInserted = True
                     End If
 
                     parameters = New Hashtable
                     If Not isOnlyInserted Then
-                        isComaNeeded = True
-                        columnParameterValue = ""
+                        isFirstColumn = True
+                        parameterName = ""
                         For counter = 0 To tableColumns.Count - 1
                             ' The parameter name depends only on the column index. The same column
                             ' therefore gets the same name in every row of the batch, and a fresh
                             ' parameters table is built per row.
-                            columnParameterValue = "slq__prnam_" + counter.ToString
+                            parameterName = "slq__prnam_" + counter.ToString
                             columnName = tableColumns(counter)
                             If fld.ContainsKey(columnName) Then
-                                columnParameterValue = getParameterName(columnParameterValue)
+                                parameterName = getParameterName(parameterName)
 
                                 ' Values that the dialect wants as literal text (dates or numbers,
                                 ' per its settings) are written into the SQL through
                                 ' convertValueToString. Everything else, including Nothing and
                                 ' DBNull, is bound as a parameter.
                                 isParameters = addAsParameter(fld(columnName))
-                                If isParameters Then parameters.Add(columnParameterValue, fld(columnName))
+                                If isParameters Then parameters.Add(parameterName, fld(columnName))
 
-                                ' isComaNeeded is True only before the first column written. A
+                                ' isFirstColumn is True only before the first column written. A
                                 ' comma goes before every later column in both the column list and
                                 ' the values list.
-                                If Not isComaNeeded Then columnParameterName.Append(",")
+                                If Not isFirstColumn Then columnsSql.Append(",")
 
-                                If id = merges Then
-                                    If Not isComaNeeded Then columnMergeNames.Append(",")
+                                If id = newRecordId Then
+                                    If Not isFirstColumn Then valuesSql.Append(",")
 
-                                    columnParameterName.Append(rightCaseColumnName(columnName, tableName))
+                                    columnsSql.Append(rightCaseColumnName(columnName, tableName))
                                     If isParameters Then
-                                        columnMergeNames.Append(columnParameterValue)
+                                        valuesSql.Append(parameterName)
                                     Else
-                                        columnMergeNames.Append(convertValueToString(fld(columnName)))
+                                        valuesSql.Append(convertValueToString(fld(columnName)))
                                     End If
                                 Else
-                                    columnParameterName.Append(rightCaseColumnName(columnName, tableName))
-                                    columnParameterName.Append("=")
+                                    columnsSql.Append(rightCaseColumnName(columnName, tableName))
+                                    columnsSql.Append("=")
                                     If isParameters Then
-                                        columnParameterName.Append(columnParameterValue)
+                                        columnsSql.Append(parameterName)
                                     Else
-                                        columnParameterName.Append(convertValueToString(fld(columnName)))
+                                        columnsSql.Append(convertValueToString(fld(columnName)))
                                     End If
                                 End If
 
-                                isComaNeeded = False
+                                isFirstColumn = False
                             End If
                         Next
-                        If id = merges Then
+                        If id = newRecordId Then
                             tableScripts = "INSERT INTO {0} ({1}) VALUES ({2})"
-                            tableScripts = String.Format(tableScripts, tableName, columnParameterName.ToString, columnMergeNames.ToString)
+                            tableScripts = String.Format(tableScripts, tableName, columnsSql.ToString, valuesSql.ToString)
                         Else
                             tableScripts = "UPDATE {0} SET {1} WHERE {2}"
                             ' The id is written into the WHERE clause as text, not bound, so the
                             ' statement only matches the row whose id column equals that number.
-                            tableScripts = String.Format(tableScripts, tableName, columnParameterName.ToString, rightCaseColumnName(idFieldName, tableName) + "=" + Convert.ToString(id))
+                            tableScripts = String.Format(tableScripts, tableName, columnsSql.ToString, rightCaseColumnName(idFieldName, tableName) + "=" + Convert.ToString(id))
                         End If
                     End If
 
@@ -887,18 +887,18 @@ Namespace Data
                     End If
 
                     If isInsert Then
-                        If id = merges Then
+                        If id = newRecordId Then
                             If isIdReturned Then
                                 Try
-                                    updateSql = updateId + "__ID"
+                                    idTableName = updateId + "__ID"
                                     ' The identity template takes {0} as the table name and {1} as
                                     ' the id column. Its first row and first column are read as
                                     ' the new id, and any failure of that lookup yields -1 rather
                                     ' than an exception.
                                     sql = Replace(Replace(client.sqlDialect.getIdentitySelectSQL, "{0}", tableName), "{1}", idFieldName)
                                     client.sqlDialect.prepareSqlStatement(tableScripts)
-                                    fillDataSet(sql, updateSql)
-                                    rowIds(iii) = CLng(defaultDataset.Tables(updateSql).Rows(0)(0))
+                                    fillDataSet(sql, idTableName)
+                                    rowIds(iii) = CLng(defaultDataset.Tables(idTableName).Rows(0)(0))
                                 Catch ex
                                     rowIds(iii) = -1
                                 End Try
@@ -970,11 +970,11 @@ Namespace Data
         ''' </summary>
         Private Function alternative_updateRecord(ByVal ids() As Long, ByVal idFieldName As String, ByVal tableName As String, ByVal fieldValues() As Hashtable, ByVal isIdReturned As Boolean) As Long()
             Dim columnName As String, counter As Integer, tableColumns As ArrayList, fld As Hashtable, _
-               tmpfld As Hashtable, tmpk As IEnumerator, tmps As String, id As Long, isOnlyInserted As Boolean, _
-               isInsert As Boolean, merges As Integer, rowIds() As Long, myDataTable As DataTable, _
+               givenFields As Hashtable, keyEnumerator As IEnumerator, key As String, id As Long, isOnlyInserted As Boolean, _
+               isInsert As Boolean, newRecordId As Integer, rowIds() As Long, myDataTable As DataTable, _
                transIsCreated As Boolean = False, isIdOk As Boolean, _
-               columnList As String, myRow As Object(), rowSql As String, newValue As Object, pk As String
-            Dim updateId As String, updateSql As String, iii As Integer
+               columnList As String, myRow As Object(), rowSql As String, newValue As Object, fieldName As String
+            Dim updateId As String, idTableName As String, iii As Integer
             Dim ex As Exception
             Dim originalSqlWhere As String
 
@@ -985,7 +985,7 @@ Namespace Data
 
             isOnlyInserted = True
             isInsert = False
-            merges = -1
+            newRecordId = -1
             originalSqlWhere = ""
 
             client.sqlDialect.prepareSqlStatement(updateId)
@@ -998,25 +998,25 @@ Namespace Data
             'get table column counts and insert if  neede
             For iii = 0 To ids.Length - 1
                 fld = New Hashtable
-                tmpfld = fieldValues(iii)
-                tmpk = tmpfld.Keys.GetEnumerator
+                givenFields = fieldValues(iii)
+                keyEnumerator = givenFields.Keys.GetEnumerator
 
-                While tmpk.MoveNext
-                    tmps = tmpk.Current
+                While keyEnumerator.MoveNext
+                    key = keyEnumerator.Current
 
-                    pk = tmps.ToString.ToLower
-                    If Not tableColumns.Contains(pk) Then tableColumns.Add(pk)
+                    fieldName = key.ToString.ToLower
+                    If Not tableColumns.Contains(fieldName) Then tableColumns.Add(fieldName)
 
-                    newValue = tmpfld(tmps)
+                    newValue = givenFields(key)
                     If convertNothingToDBNullOnUpdate Then
                         If IsNothing(newValue) Then newValue = System.Convert.DBNull
                     End If
-                    fld.Add(pk, newValue)
+                    fld.Add(fieldName, newValue)
                 End While
                 fieldValues(iii) = fld
 
                 If isInsert And (Not IsNothing(client.genericTransaction) Or isIdReturned) Then Throw New Exception("Lanranex dataAccess.alternative_updateRecord error: updateRecord can't insert more then one record at once!")
-                If ids(iii) = merges Then
+                If ids(iii) = newRecordId Then
                     isInsert = True
                 Else
                     isOnlyInserted = False
@@ -1036,7 +1036,7 @@ Namespace Data
 
             'get update recordsets from table
             For iii = 0 To ids.Length - 1
-                If ids(iii) <> merges Then
+                If ids(iii) <> newRecordId Then
                     If originalSqlWhere <> "" Then originalSqlWhere += " or "
                     originalSqlWhere += idFieldName + "=" + Convert.ToString(ids(iii))
                 End If
@@ -1067,15 +1067,15 @@ Namespace Data
                     fld = fieldValues(iii)
                     isOnlyInserted = False
 
-                    If IsNothing(fieldValues(iii)) And id = merges Then
+                    If IsNothing(fieldValues(iii)) And id = newRecordId Then
                         isOnlyInserted = True
-                    ElseIf fieldValues(iii).Keys.Count = 1 And id = merges And fieldValues(iii).ContainsKey(idFieldName) Then
+                    ElseIf fieldValues(iii).Keys.Count = 1 And id = newRecordId And fieldValues(iii).ContainsKey(idFieldName) Then
                         isOnlyInserted = True
                     End If
 
 
                     If isOnlyInserted Then
-                        If id = merges Then
+                        If id = newRecordId Then
                             myRow(0) = Nothing
                             ' LoadDataRow with False leaves the row in the Added state, so the
                             ' adapter update inserts it.
@@ -1091,7 +1091,7 @@ Namespace Data
                             End If
                         Next
 
-                        If id = merges Then
+                        If id = newRecordId Then
                             myDataTable.LoadDataRow(myRow, False)
                         Else
                             For counter = 0 To myDataTable.Rows.Count - 1
@@ -1099,8 +1099,8 @@ Namespace Data
                                 ' caller supplied are overwritten. Other columns keep their loaded
                                 ' values.
                                 If CLng(myDataTable.Rows(counter)(idFieldName)) = id Then
-                                    For Each tmps In fld.Keys
-                                        myDataTable.Rows(counter)(tmps) = fld(tmps)
+                                    For Each key In fld.Keys
+                                        myDataTable.Rows(counter)(key) = fld(key)
                                     Next
                                 End If
                             Next
@@ -1108,15 +1108,15 @@ Namespace Data
                     End If
 
                     If isInsert Then
-                        If id = merges Then
+                        If id = newRecordId Then
                             If isIdReturned Then
                                 ' The table is written to the database right after each insert, so
                                 ' the identity query below can see the new row.
                                 updateDataSet(updateId)
 
-                                updateSql = updateId + "ID"
-                                fillDataSet(Replace(Replace(client.sqlDialect.getIdentitySelectSQL, "{0}", tableName), "{1}", idFieldName), updateSql)
-                                rowIds(iii) = CLng(defaultDataset.Tables(updateSql).Rows(0)(0))
+                                idTableName = updateId + "ID"
+                                fillDataSet(Replace(Replace(client.sqlDialect.getIdentitySelectSQL, "{0}", tableName), "{1}", idFieldName), idTableName)
+                                rowIds(iii) = CLng(defaultDataset.Tables(idTableName).Rows(0)(0))
                             Else
                                 rowIds(iii) = -1
                             End If
@@ -1201,7 +1201,7 @@ Namespace Data
         ''' </summary>
         Public Function findParents(ByVal id As Long, ByVal tableName As String, ByVal idColumnName As String, ByVal idRefColumnName As String, _
                 Optional ByVal sqlWhere As String = "", Optional ByVal cache As Boolean = False) As ArrayList
-            Dim resut As New ArrayList, parentField As Object, parentID As Object, columnvalues As New ArrayList, _
+            Dim result As New ArrayList, parentField As Object, parentID As Object, columnvalues As New ArrayList, _
                 allParentsSql As String, loadRecords As Boolean, table As DataTable
 
             allParentsSql = "select " + idColumnName + ", " + idRefColumnName + " from " + tableName
@@ -1231,7 +1231,7 @@ Namespace Data
 
             parentID = 0
 
-            resut.Add(id)
+            result.Add(id)
             columnvalues.Add(id)
 
             parentField = findDVfield(table, idRefColumnName, columnvalues)
@@ -1240,7 +1240,7 @@ Namespace Data
             If isEmpty(parentID) Then parentID = 0L
 
             While CLng(parentID) > 0
-                resut.Add(parentID)
+                result.Add(parentID)
                 columnvalues(0) = parentID
                 parentField = findDVfield(table, idRefColumnName, columnvalues)
                 If Not IsNothing(parentField) Then
@@ -1250,7 +1250,7 @@ Namespace Data
                 End If
             End While
 
-            Return resut
+            Return result
         End Function
 #End Region
 
@@ -1719,7 +1719,7 @@ Namespace Data
         End Function
 
         Public Function bulkDelete(ByVal tableName As String, ByVal idColumnName As String, ByVal ids() As Long, Optional ByVal deleteLimitRecords As Integer = 1000 * 1000, Optional ByVal recordsDeleteAtOnce As Integer = 100) As String
-            Dim sqlUp As String = Nothing, ii As Integer, id As Long, recCounter As Integer, sqlDe As New System.Text.StringBuilder, deleteEndLimit As Integer
+            Dim message As String = Nothing, ii As Integer, id As Long, recCounter As Integer, deleteSql As New System.Text.StringBuilder, deleteEndLimit As Integer
             If deleteLimitRecords < ids.Length And deleteLimitRecords > 0 Then
                 deleteEndLimit = deleteLimitRecords - 1
             Else
@@ -1730,18 +1730,18 @@ Namespace Data
                 For ii = 0 To deleteEndLimit
                     id = ids(ii)
                     If recCounter = 1 Then
-                        sqlDe.Append("delete from " + tableName + " where ")
+                        deleteSql.Append("delete from " + tableName + " where ")
                     Else
-                        sqlDe.Append(" or ")
+                        deleteSql.Append(" or ")
                     End If
-                    sqlDe.Append(idColumnName + "=" + Convert.ToString(id))
+                    deleteSql.Append(idColumnName + "=" + Convert.ToString(id))
 
                     ' A statement runs when the counter reaches recordsDeleteAtOnce or at the last
                     ' id to delete. For example, 5 ids with the defaults give one "delete ... where
                     ' id=... or ..." statement.
                     If recordsDeleteAtOnce = recCounter Or ii = deleteEndLimit Then
-                        executeSQL(sqlDe.ToString)
-                        sqlDe = New System.Text.StringBuilder
+                        executeSQL(deleteSql.ToString)
+                        deleteSql = New System.Text.StringBuilder
                         recCounter = 0
                     End If
 
@@ -1749,13 +1749,13 @@ Namespace Data
                 Next
 
                 If deleteEndLimit < ids.Length - 1 Then
-                    sqlUp = sqlUp + String.Format("BulkDelete stops at delete record limit: {0}.", deleteLimitRecords) + Chr(13) + Chr(10)
+                    message = message + String.Format("BulkDelete stops at delete record limit: {0}.", deleteLimitRecords) + vbCrLf
                 End If
             Catch ex As Exception
-                sqlUp = sqlUp + "BulkDelete error description: " + ex.Message + Chr(13) + Chr(10)
+                message = message + "BulkDelete error description: " + ex.Message + vbCrLf
             End Try
 
-            Return sqlUp
+            Return message
         End Function
 
 #Region "multiple records"
