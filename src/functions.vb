@@ -3,7 +3,6 @@ Imports Microsoft.Win32
 Imports System.IO
 Imports System.Reflection
 Imports System.Text.RegularExpressions
-Imports System.Security.Permissions
 
 Public Module functions
     Public Function getDatasetString(ByVal dataSet As System.Data.DataSet) As String
@@ -206,8 +205,7 @@ Public Module functions
             End If
         Next
 
-        Dim text1Array As String() = wordsLine.ToString.Split()
-        Return text1Array
+        Return wordsLine.ToString.Split()
     End Function
 
     ''' <summary>
@@ -269,11 +267,11 @@ Public Module functions
                         Try
                             Dim comp As New Collections.Comparer(Threading.Thread.CurrentThread.CurrentCulture)
                             convertedMainObject = toType(Mid(toStr(compareObject, False), 2), mainObject.GetType)
-                            Dim tmpToStr As String = Left(toStr(compareObject, False), 1)
-                            If (tmpToStr = "=" And Object.Equals(mainObject, convertedMainObject)) Then
+                            Dim firstChar As String = Left(toStr(compareObject, False), 1)
+                            If (firstChar = "=" And Object.Equals(mainObject, convertedMainObject)) Then
                                 compareValue = 1
                                 Return True
-                            ElseIf tmpToStr = ">" And (comp.Compare(mainObject, convertedMainObject) > 0) Or tmpToStr = "<" And (comp.Compare(mainObject, convertedMainObject) < 0) Then
+                            ElseIf firstChar = ">" And (comp.Compare(mainObject, convertedMainObject) > 0) Or firstChar = "<" And (comp.Compare(mainObject, convertedMainObject) < 0) Then
                                 Return True
                             End If
                         Catch ex As Exception
@@ -281,7 +279,7 @@ Public Module functions
                         End Try
 
                         If Len(toStr(compareObject, False)) > 1 Then
-                            Dim args2 As String = Left(toStr(compareObject, False), 2)
+                            Dim firstTwoChars As String = Left(toStr(compareObject, False), 2)
                             convertedMainObject = toType(Mid(toStr(compareObject, False), 3), mainObject.GetType)
 
                             ' For strings, "!=" means the value does not contain the text,
@@ -290,18 +288,18 @@ Public Module functions
                             If mainObject.GetType Is GetType(String) Then
                                 'test for String values
                                 'like test
-                                If args2 = "!=" And InStr(LCase(toStr(mainObject, False)), LCase(toStr(convertedMainObject, False))) = 0 Then
+                                If firstTwoChars = "!=" And InStr(LCase(toStr(mainObject, False)), LCase(toStr(convertedMainObject, False))) = 0 Then
                                     Return True
-                                ElseIf args2 = "<>" And toStr(mainObject, False) <> toStr(convertedMainObject, False) Then
+                                ElseIf firstTwoChars = "<>" And toStr(mainObject, False) <> toStr(convertedMainObject, False) Then
                                     compareValue = 3
                                     Return True
                                 End If
                             Else
                                 'test for numeric and date
                                 Dim comp As New Collections.Comparer(Threading.Thread.CurrentThread.CurrentCulture)
-                                If (args2 = "<>" Or args2 = "!=") And Not Object.Equals(mainObject, convertedMainObject) Then
+                                If (firstTwoChars = "<>" Or firstTwoChars = "!=") And Not Object.Equals(mainObject, convertedMainObject) Then
                                     Return True
-                                ElseIf ((args2 = ">=" Or args2 = "=>") And (comp.Compare(mainObject, convertedMainObject) >= 0)) Or ((args2 = "=<" Or args2 = "<=") And (comp.Compare(mainObject, convertedMainObject) <= 0)) Then
+                                ElseIf ((firstTwoChars = ">=" Or firstTwoChars = "=>") And (comp.Compare(mainObject, convertedMainObject) >= 0)) Or ((firstTwoChars = "=<" Or firstTwoChars = "<=") And (comp.Compare(mainObject, convertedMainObject) <= 0)) Then
                                     Return True
                                 End If
                             End If
@@ -450,8 +448,7 @@ Public Module functions
         Dim arrListTemp As New ArrayList
 
         For n = 0 To array.Length - 1
-            arrListTemp.Add(Nothing)
-            arrListTemp.Item(n) = array(n)
+            arrListTemp.Add(array(n))
         Next
 
         Return arrListTemp
@@ -671,19 +668,18 @@ Public Module functions
     Private Function reqFirstNotEmptyValue(ByVal value As String) As String
 
         Dim valueArr() As String
-        Dim i, n As String
+        Dim firstValue, piece As String
 
         valueArr = Split(value, ",")
-        i = ""
+        firstValue = ""
 
-        For Each n In valueArr
-            If Not toStr(n, False) = "" And toStr(i, False) = "" Then
-                i = n
+        For Each piece In valueArr
+            If Not toStr(piece, False) = "" And toStr(firstValue, False) = "" Then
+                firstValue = piece
             End If
         Next
-        i = i & ""
 
-        Return i
+        Return firstValue
     End Function
 
     ''' <summary>
@@ -697,7 +693,7 @@ Public Module functions
             Return testVariable
         End If
 
-        Dim values As String = "0,off,false,n,un".ToLower
+        Dim values As String = "0,off,false,n,un"
         Dim w As String
         Dim ar As String()
 
@@ -731,7 +727,7 @@ Public Module functions
             End If
         End If
 
-        Dim values As String = "1,on,true,yes,da,ja,si,avail".ToLower
+        Dim values As String = "1,on,true,yes,da,ja,si,avail"
         Dim w As String
         Dim ar As String()
 
@@ -1000,8 +996,7 @@ Public Module functions
                     ' Guid does not implement IConvertible, so converting a string to Guid always
                     ' reaches this branch and is parsed by the Guid constructor.
                     Case DbType.Guid.ToString
-                        Dim tmp As New System.Guid(toStr(value, False))
-                        retObj = tmp
+                        retObj = New System.Guid(toStr(value, False))
                     Case DbType.Int16.ToString
                         retObj = CType(value, Short)
                     Case DbType.Int32.ToString
@@ -1266,7 +1261,6 @@ Public Module functions
     ''' </summary>
     Public Function convertCultureNumberToDouble(ByVal number As String, ByVal originalCultureID As Integer, ByVal newCultureID As Integer) As Double
         Dim retDouble As Double
-        Dim retStr As String = ""
 
         Dim oldCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
         System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo(originalCultureID, False)
@@ -1290,7 +1284,6 @@ Public Module functions
     ''' number is parsed under originalCultureID; a failure returns 0.
     ''' </summary>
     Public Function convertCultureNumberToSingle(ByVal number As String, ByVal originalCultureID As Integer, ByVal newCultureID As Integer) As Single
-        Dim retStr As String = ""
         Dim retSingle As Single
 
         Dim oldCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
@@ -1375,7 +1368,6 @@ Public Module functions
     ''' A parse failure returns the default DateTime, DateTime.MinValue.
     ''' </summary>
     Public Function convertCultureDateToDate(ByVal datum As String, ByVal originalCultureID As Integer, ByVal newCultureID As Integer) As DateTime
-        Dim retStr As String = ""
         Dim datumDate As DateTime
 
         Dim oldCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
@@ -1461,12 +1453,8 @@ Public Module functions
                obj.GetType Is GetType(UInt64) Or _
                obj.GetType Is GetType(Single) Or _
                obj.GetType Is GetType(Double) Or _
-               obj.GetType Is GetType(Decimal) Or _
                obj.GetType Is GetType(SByte) Or _
-               obj.GetType Is GetType(Byte) Or _
-               obj.GetType Is GetType(UInt16) Or _
-               obj.GetType Is GetType(UInt32) Or _
-               obj.GetType Is GetType(UInt64) Then
+               obj.GetType Is GetType(Byte) Then
                 Return True
             End If
         Catch ex As Exception
@@ -1502,7 +1490,6 @@ Public Module functions
     ''' OpenSubKey returns Nothing and the loop throws.
     ''' </summary>
     Public Function GetMIMEType(ByVal filepath As String, Optional ByVal defaultMimeType As String = "text/plain") As String
-        Dim p As New RegistryPermission(RegistryPermissionAccess.Read, "\\HKEY_CLASSES_ROOT")
         Dim regKey As RegistryKey
         Dim mtKey As RegistryKey
 
@@ -1627,16 +1614,16 @@ Public Module functions
         End If
     End Function
 
-    Private _tmpCultures As Hashtable = New Hashtable
+    Private _cultureNames As Hashtable = New Hashtable
     ''' <summary>
     ''' Matches culture names ignoring case and outer spaces, and caches LCID to lowercased name in
-    ''' _tmpCultures, which getCulture shares. Unknown names and Nothing give 0.
+    ''' _cultureNames, which getCulture shares. Unknown names and Nothing give 0.
     ''' </summary>
     Public Function getCultureID(ByVal culture As String) As Integer
         If IsNothing(culture) Then Return 0
 
-        For Each key As Integer In _tmpCultures.Keys
-            If _tmpCultures.Item(key).ToString = culture.ToLower.Trim Then Return key
+        For Each key As Integer In _cultureNames.Keys
+            If _cultureNames.Item(key).ToString = culture.ToLower.Trim Then Return key
         Next
 
         For Each c As Globalization.CultureInfo In Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.AllCultures)
@@ -1644,11 +1631,11 @@ Public Module functions
                 If culture.Trim.ToLower = c.ToString.ToLower Then
                     ' Several cultures can share one LCID, so the cached name becomes the one
                     ' looked up last.
-                    If _tmpCultures.ContainsKey(c.LCID) Then
-                        _tmpCultures.Item(c.LCID) = c.ToString.ToLower
+                    If _cultureNames.ContainsKey(c.LCID) Then
+                        _cultureNames.Item(c.LCID) = c.ToString.ToLower
                     Else
                         Try
-                            _tmpCultures.Add(c.LCID, c.ToString.ToLower)
+                            _cultureNames.Add(c.LCID, c.ToString.ToLower)
                         Catch ex As Exception
                         End Try
                     End If
@@ -1665,13 +1652,13 @@ Public Module functions
     ''' Returns the lowercased name, or Nothing for an unknown LCID.
     ''' </summary>
     Public Function getCulture(ByVal cultureID As Integer) As String
-        If _tmpCultures.ContainsKey(cultureID) Then
-            Return _tmpCultures.Item(cultureID).ToString
+        If _cultureNames.ContainsKey(cultureID) Then
+            Return _cultureNames.Item(cultureID).ToString
         End If
 
         For Each c As Globalization.CultureInfo In Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.AllCultures)
             If cultureID = c.LCID Then
-                _tmpCultures.Add(c.LCID, c.ToString.ToLower)
+                _cultureNames.Add(c.LCID, c.ToString.ToLower)
                 Return c.ToString.ToLower
             End If
         Next
