@@ -550,24 +550,24 @@ Public Class client
     Public isolationLevel As IsolationLevel = 0
     Public Property genericConnection() As Object
         Get
-            Dim functionReturnValue As Object = Nothing
+            Dim connection As Object = Nothing
 
             Select Case _clientType
                 Case clientType.generic
-                    functionReturnValue = Me._genericConnection
+                    connection = Me._genericConnection
                 Case clientType.odbc
-                    functionReturnValue = Me.odbcConnection
+                    connection = Me.odbcConnection
                 Case clientType.oleDb
-                    functionReturnValue = Me.oledbConnection
+                    connection = Me.oledbConnection
                 Case clientType.oracle
-                    functionReturnValue = Me.oracleConnection
+                    connection = Me.oracleConnection
                 Case clientType.sql
-                    functionReturnValue = Me.sqlConnection
+                    connection = Me.sqlConnection
             End Select
             ' Reading this property has a side effect: it re-applies the stored connection string
             ' to the connection every time. ADO.NET connections refuse a new ConnectionString
             ' while open, and the Catch then silently keeps the old one.
-            If Not IsNothing(functionReturnValue) And Not SKYPECHATREMOVE.functions.isEmpty(Me.connectionString) Then
+            If Not IsNothing(connection) And Not SKYPECHATREMOVE.functions.isEmpty(Me.connectionString) Then
                 Try
                     Me.Connection_ConnectionString = Me.connectionString
                 Catch ex As Exception
@@ -575,7 +575,7 @@ Public Class client
                 End Try
 
             End If
-            Return functionReturnValue
+            Return connection
         End Get
         Set(ByVal value As Object)
             Select Case _clientType
@@ -725,9 +725,8 @@ Public Class client
     ''' </summary>
     Public Function Connection_BeginTransaction() As Object
         Me.setConnectionString()
-        ' isolationLevel is a value type, so IsNothing is always False here. The value 0 is not a
-        ' named IsolationLevel member; it is the marker for the provider default.
-        If IsNothing(Me.isolationLevel) Or SKYPECHATREMOVE.functions.toInt(Me.isolationLevel) = 0 Then
+        ' The value 0 is not a named IsolationLevel member; it is the marker for the provider default.
+        If Me.isolationLevel = 0 Then
             Select Case _clientType
                 Case clientType.generic
                     Return Me._genericConnection.BeginTransaction
@@ -771,23 +770,23 @@ Public Class client
 
     Public Property genericCommand() As Object
         Get
-            Dim functionReturnValue As Object = Nothing
+            Dim command As Object = Nothing
             Select Case _clientType
                 Case clientType.generic
-                    functionReturnValue = Me._genericCommand
+                    command = Me._genericCommand
                 Case clientType.odbc
-                    functionReturnValue = Me.odbcCommand
+                    command = Me.odbcCommand
                 Case clientType.oleDb
-                    functionReturnValue = Me.oledbCommand
+                    command = Me.oledbCommand
                 Case clientType.oracle
-                    functionReturnValue = Me.oracleCommand
+                    command = Me.oracleCommand
                 Case clientType.sql
-                    functionReturnValue = Me.sqlCommand
+                    command = Me.sqlCommand
             End Select
             ' Reading this property also reads genericConnection and binds the command to it. Any
             ' read of genericCommand can therefore change both the command's connection and that
             ' connection's string.
-            If Not IsNothing(functionReturnValue) And Not IsNothing(Me.genericConnection) Then
+            If Not IsNothing(command) And Not IsNothing(Me.genericConnection) Then
                 Try
                     Me.Command_Connection = Me.genericConnection
 
@@ -795,7 +794,7 @@ Public Class client
 
                 End Try
             End If
-            Return functionReturnValue
+            Return command
         End Get
         Set(ByVal value As Object)
             Select Case _clientType
@@ -1144,7 +1143,6 @@ Public Class client
         Me.connectionType = connectionType
         Me.commandType = commandType
         Me.dataAdapterType = dataAdapterType
-        Me.commandBuilderType = commandBuilderType
         ' sqlDialect has to exist before connectionString is assigned below, since that setter
         ' calls setTypeByConnection on it.
         Me.sqlDialect = New sqlDialect
@@ -1288,9 +1286,9 @@ Public Class client
     ''' reader. Its constructor sets up a dialect, which is then replaced with this client's.
     ''' </summary>
     Public Function getNewInstance() As client
-        Dim client_Return As client = New client(String.Copy(Me.connectionString), Me.connectionType, Me.commandType, Me.dataAdapterType, Me.commandBuilderType)
-        client_Return.sqlDialect = Me.sqlDialect
-        Return client_Return
+        Dim newClient As client = New client(String.Copy(Me.connectionString), Me.connectionType, Me.commandType, Me.dataAdapterType, Me.commandBuilderType)
+        newClient.sqlDialect = Me.sqlDialect
+        Return newClient
 
     End Function
 
@@ -1432,11 +1430,11 @@ Public Class client
 
 
     Public Shared Function getOdbc(ByVal connectionString As String) As client
-        Dim client_Return As client = New client(connectionString, GetType(System.Data.Odbc.OdbcConnection), GetType(System.Data.Odbc.OdbcCommand), GetType(System.Data.Odbc.OdbcDataAdapter), GetType(System.Data.Odbc.OdbcCommandBuilder))
+        Dim newClient As client = New client(connectionString, GetType(System.Data.Odbc.OdbcConnection), GetType(System.Data.Odbc.OdbcCommand), GetType(System.Data.Odbc.OdbcDataAdapter), GetType(System.Data.Odbc.OdbcCommandBuilder))
         ' "?" marks positional parameters, which makes isNamedParameter return False for this
         ' client.
-        client_Return.sqlDialect.parameterQueryFormat = "?"
-        Return client_Return
+        newClient.sqlDialect.parameterQueryFormat = "?"
+        Return newClient
     End Function
 
 
@@ -1446,19 +1444,19 @@ Public Class client
     ''' </summary>
     Public Shared Function getMsSql(ByVal connectionString As String, Optional ByVal version As sqlDialect.versionMsSql = SqlDialect.versionMsSql.pre2005) As client
 
-        Dim client_Return As client = New client(connectionString, GetType(System.Data.SqlClient.SqlConnection), GetType(System.Data.SqlClient.SqlCommand), GetType(System.Data.SqlClient.SqlDataAdapter), GetType(System.Data.SqlClient.SqlCommandBuilder))
-        client_Return.sqlDialect.type = Data.sqlDialect.types.msSQL
-        client_Return.sqlDialect.setVersionMsSQL(version)
+        Dim newClient As client = New client(connectionString, GetType(System.Data.SqlClient.SqlConnection), GetType(System.Data.SqlClient.SqlCommand), GetType(System.Data.SqlClient.SqlDataAdapter), GetType(System.Data.SqlClient.SqlCommandBuilder))
+        newClient.sqlDialect.type = Data.sqlDialect.types.msSQL
+        newClient.sqlDialect.setVersionMsSQL(version)
 
-        Return client_Return
+        Return newClient
 
     End Function
 
 
     Public Shared Function getOracle(ByVal connectionString As String) As client
-        Dim client_Return As client = New client(connectionString, GetType(System.Data.OracleClient.OracleConnection), GetType(System.Data.OracleClient.OracleCommand), GetType(System.Data.OracleClient.OracleDataAdapter), GetType(System.Data.OracleClient.OracleCommandBuilder))
-        client_Return.sqlDialect.type = Data.sqlDialect.types.oracle
-        Return client_Return
+        Dim newClient As client = New client(connectionString, GetType(System.Data.OracleClient.OracleConnection), GetType(System.Data.OracleClient.OracleCommand), GetType(System.Data.OracleClient.OracleDataAdapter), GetType(System.Data.OracleClient.OracleCommandBuilder))
+        newClient.sqlDialect.type = Data.sqlDialect.types.oracle
+        Return newClient
     End Function
 
     Public Enum simpleClientType
@@ -1497,24 +1495,22 @@ Public Class client
     ''' A simpleClientType value outside the enum returns Nothing.
     ''' </summary>
     Public Shared Function getClient(ByVal simpleClientType As simpleClientType, ByVal connectionDBString As String) As client
-        Dim client_Return As client = Nothing
+        Dim newClient As client = Nothing
         Select Case simpleClientType
             Case simpleClientType.sqlServer
 
-                Dim client_Msv As sqlDialect.versionMsSql
+                Dim version As sqlDialect.versionMsSql
                 Dim msSqlVersion As String = ""
-                client_Msv = SqlDialect.versionMsSql.pre2005
+                version = SqlDialect.versionMsSql.pre2005
                 ' Detection runs SELECT @@VERSION through a throwaway pre2005 client and its own
                 ' dataAccess, so it opens a second connection before the real client is built. Any
                 ' exception here is swallowed.
                 Try
-                    Dim client_pre2005 As client = client.getMsSql(connectionDBString)
-                    Dim dataAccess_pre2005 As dataAccess = New dataAccess(client_pre2005)
-                    msSqlVersion = SKYPECHATREMOVE.functions.toStr(dataAccess_pre2005.executeScalar("SELECT @@VERSION", Nothing), True)
-                    client_pre2005.close()
-                    dataAccess_pre2005.close()
-                    client_pre2005 = Nothing
-                    dataAccess_pre2005 = Nothing
+                    Dim probeClient As client = client.getMsSql(connectionDBString)
+                    Dim probe As dataAccess = New dataAccess(probeClient)
+                    msSqlVersion = SKYPECHATREMOVE.functions.toStr(probe.executeScalar("SELECT @@VERSION", Nothing), True)
+                    probeClient.close()
+                    probe.close()
 
                 Catch ex As Exception
 
@@ -1529,7 +1525,7 @@ Public Class client
                         ' value above 8 switches to is2005.
                         Dim versionNumeric As Integer = SKYPECHATREMOVE.functions.toInt(Mid(msSqlVersion, 29, 1))
                         If versionNumeric > 8 Then
-                            client_Msv = SqlDialect.versionMsSql.is2005
+                            version = SqlDialect.versionMsSql.is2005
 
                         End If
 
@@ -1537,20 +1533,20 @@ Public Class client
 
                 End If
                 ' The returned client is a fresh one; nothing from the probe is reused.
-                client_Return = client.getMsSql(connectionDBString, client_Msv)
+                newClient = client.getMsSql(connectionDBString, version)
 
             Case simpleClientType.sqlServer2005
-                client_Return = client.getMsSql(connectionDBString, SqlDialect.versionMsSql.is2005)
+                newClient = client.getMsSql(connectionDBString, SqlDialect.versionMsSql.is2005)
 
             Case simpleClientType.sqlserverPre2005
-                client_Return = client.getMsSql(connectionDBString, SqlDialect.versionMsSql.pre2005)
+                newClient = client.getMsSql(connectionDBString, SqlDialect.versionMsSql.pre2005)
 
             Case simpleClientType.oracle
-                client_Return = client.getOracle(connectionDBString)
+                newClient = client.getOracle(connectionDBString)
             Case simpleClientType.odbc
-                client_Return = client.getOdbc(connectionDBString)
+                newClient = client.getOdbc(connectionDBString)
         End Select
-        Return client_Return
+        Return newClient
 
     End Function
 
