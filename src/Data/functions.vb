@@ -15,7 +15,7 @@ Namespace Data
         End Enum
 
         Public Function getBasicType(ByVal dbType As Type) As basicType
-            Dim typeName As String = LCase(dbType.Name.ToLower)
+            Dim typeName As String = dbType.Name.ToLower
             Select Case typeName
                 Case "datetime"
                     Return basicType.isDate

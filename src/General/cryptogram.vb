@@ -120,8 +120,7 @@ Namespace General
         Private Shared localProv As symmProvEnum = symmProvEnum.Rijndael
         Public Shared Function localEncrypt(ByVal textIn As String) As String
             Dim crypt As New cryptogram(localProv)
-            Dim cryptic As String = crypt.encrypt(textIn, localKey)
-            Return cryptic
+            Return crypt.encrypt(textIn, localKey)
         End Function
 
         Public Shared Function localDecrypt(ByVal bytes() As Byte) As Byte()
@@ -136,8 +135,7 @@ Namespace General
 
         Public Shared Function localDecrypt(ByVal textIn As String) As String
             Dim crypt As New cryptogram(localProv)
-            Dim textOut As String = crypt.decrypt(textIn, localKey)
-            Return textOut
+            Return crypt.decrypt(textIn, localKey)
         End Function
 #End Region
 
@@ -164,12 +162,10 @@ Namespace General
 
             Dim sTemp As String
             If mobjCryptoService.LegalKeySizes.Length > 0 Then
-                Dim lessSize As Integer = 0
                 Dim moreSize As Integer = mobjCryptoService.LegalKeySizes(0).MinSize
                 ' key sizes are in bits
                 While (Key.Length * 8) > moreSize And _
                   mobjCryptoService.LegalKeySizes(0).SkipSize > 0
-                    lessSize = moreSize
                     moreSize += mobjCryptoService.LegalKeySizes(0).SkipSize
                 End While
                 sTemp = Key.PadRight(Convert.ToInt32(moreSize / 8), CChar(" "))
@@ -198,12 +194,10 @@ Namespace General
             Dim sTemp As String
 
             If mobjCryptoService.LegalBlockSizes.Length > 0 Then
-                Dim lessSize As Integer = 0
                 Dim moreSize As Integer = mobjCryptoService.LegalBlockSizes(0).MinSize
                 ' block sizes are in bits
                 While (IV.Length * 8) > moreSize And _
                   mobjCryptoService.LegalBlockSizes(0).SkipSize > 0
-                    lessSize = moreSize
                     moreSize += mobjCryptoService.LegalBlockSizes(0).SkipSize
                 End While
                 sTemp = IV.PadRight(Convert.ToInt32(moreSize / 8), CChar(" "))
@@ -228,11 +222,11 @@ Namespace General
         End Function
 
         Public Function encrypt(ByVal Source As String, ByVal Key As String) As String
-            Dim sourceBytes As Byte()
+            Dim cipherBytes As Byte()
             Dim retVal As String
 
-            sourceBytes = encrypt(encoding.GetBytes(Source), Key)
-            retVal = Convert.ToBase64String(sourceBytes)
+            cipherBytes = encrypt(encoding.GetBytes(Source), Key)
+            retVal = Convert.ToBase64String(cipherBytes)
             retVal = encode.replaceStandardToUrlSafeBase64(retVal)
             Return retVal
 
@@ -240,8 +234,6 @@ Namespace General
 
         Public Function encrypt(ByVal Source() As Byte, ByVal Key As String) As Byte()
             ' Create a Stream for encryption and a stream to output
-            Dim bytesBuff As Byte() = Source
-
             Dim objMemStream As New MemoryStream()
 
 
@@ -260,7 +252,7 @@ Namespace General
                 objMemStream, objEncryptor, CryptoStreamMode.Write)
 
             ' Write data to the encryption stream
-            objCryptStream.Write(bytesBuff, 0, bytesBuff.Length)
+            objCryptStream.Write(Source, 0, Source.Length)
 
             ' Complete encryption (writing padding, if applicable).
             objCryptStream.FlushFinalBlock()
@@ -273,11 +265,8 @@ Namespace General
             ' Create a Stream for decryption
 
             ' Create Byte array of encrypted data using full lenght
-            Dim bytesBuff As Byte()
-            bytesBuff = Source
-
             Dim objMemStream As New MemoryStream( _
-                bytesBuff, 0, bytesBuff.Length)
+                Source, 0, Source.Length)
 
             ' Generate the keys using the legal size of key and block
             ' otherwise it will throw "Specified key is not a valid size for this algorithm" IF THE KEY IS LESS

@@ -4,8 +4,8 @@ Public Class encode
         Dim result As String
         ' UnicodeEncoding is UTF-16 little-endian, so each character becomes two bytes. Decode the
         ' result with fromBase64, not with getUtf8String.
-        Dim obj As New System.Text.UnicodeEncoding
-        result = Convert.ToBase64String(obj.GetBytes(text))
+        Dim unicode As New System.Text.UnicodeEncoding
+        result = Convert.ToBase64String(unicode.GetBytes(text))
         If isUrlSafe Then
             result = replaceStandardToUrlSafeBase64(result)
         End If
@@ -29,8 +29,8 @@ Public Class encode
         Dim result As String
         base64text = replaceUrlSafeToStandardBase64(base64text)
         Dim bytes As Byte() = Convert.FromBase64String(base64text)
-        Dim obj As New System.Text.UnicodeEncoding
-        result = obj.GetString(bytes)
+        Dim unicode As New System.Text.UnicodeEncoding
+        result = unicode.GetString(bytes)
         Return result
     End Function
     'replaces special chars in base64 string with url safe chars.
@@ -60,12 +60,12 @@ Public Class encode
         Return text
     End Function
     Public Shared Function getUtf8Bytes(ByVal text As String) As Byte()
-        Dim obj As New System.Text.UTF8Encoding
-        Return obj.GetBytes(text)
+        Dim utf8 As New System.Text.UTF8Encoding
+        Return utf8.GetBytes(text)
     End Function
     Public Shared Function getUtf8String(ByVal byts As Byte()) As String
-        Dim obj As New System.Text.UTF8Encoding
-        Return obj.GetString(byts)
+        Dim utf8 As New System.Text.UTF8Encoding
+        Return utf8.GetString(byts)
     End Function
 End Class
 End Namespace
